@@ -52,6 +52,8 @@ Public Class File
 
     Public Function IsUpdateAvailable(ByVal appNode As String) As Boolean
 
+        DownloadAvailableUpdates()
+
         Return IsNewerVer(_Library.GetXMLValue("apps\" & appNode, "build", "", XMLFile, False), _Library.GetFileVersion(Assembly.GetCallingAssembly.Location))
 
     End Function
