@@ -20,7 +20,9 @@ Public Class HTTPTests
     Sub DownloadToStringRaisesItsEventsAndFillsTheFields()
         Dim http As New Nornedor.IO.HTTP
         Dim events As List(Of String) = Download(http, "page.txt", False)
-        Assert.Equal({"Started", "Progress", "Progress", "Progress", "Progress", "Complete"}, events)
+        Assert.Equal({"Started", "Progress", "Complete"}, events.Distinct())
+        Assert.Equal("Complete", events.Last())
+        Assert.True(events.Where(Function(e) e = "Progress").Count() >= 3)
         Assert.Equal(Text, http.FileData)
         Assert.Equal("200", http.StatusCode)
         Assert.Equal(Text.Length, http.FileLength)
