@@ -1,5 +1,5 @@
 ''' <summary>
-''' A scratch folder served over HTTP by the stand-in update server on a free port of 127.0.0.1,
+''' A scratch folder served over HTTP by the stand-in update server on a free port, reached at 127.0.0.1,
 ''' with every web request of this process sent there, as http_proxy does for a program.
 ''' </summary>
 Public Module Served
