@@ -8,12 +8,13 @@ Public Class FileTests
         IO.File.WriteAllText(Served.Folder & "updates/Mru.IO.xml", "<apps><App>" & entry & "</App></apps>")
     End Sub
 
-    ' Runs CheckForUpdate, answering its boxes in turn, and returns their captions.
+    ' Runs CheckForUpdate, answering its boxes in turn, and returns their captions. A repair dialog
+    ' that Iniciar hid stays among the open forms, so only the shown ones are boxes.
     Private Function CheckForUpdate(ByVal ParamArray answers As DialogResult()) As List(Of String)
         Dim captions As New List(Of String)
         Dim timer As New Timer With {.Interval = 200}
         AddHandler timer.Tick, Sub()
-                                   For Each box As Form In Application.OpenForms.Cast(Of Form).ToList()
+                                   For Each box As Form In Application.OpenForms.Cast(Of Form).Where(Function(form) form.Visible).ToList()
                                        captions.Add(box.Text)
                                        box.DialogResult = answers(captions.Count - 1)
                                    Next
