@@ -289,11 +289,15 @@ Public Class HTTP
     ''' clearing earlier results.
     ''' </summary>
     Public Sub inDownload()
+        Dim webResp As Net.HttpWebResponse = Nothing
+        Dim req As Stream = Nothing
         Try
             If DownLoadInformation.m_Abort Then Exit Sub
             ' A VB array bound is the upper index, so this holds Buffersize + 1 bytes, for example
             ' 1025 for the default.
             Dim mOut(DownLoadInformation.m_Buffersize) As Byte
+            Dim chars(DownLoadInformation.m_Buffersize) As Char
+            Dim textDecoder As Decoder = Text.Encoding.UTF8.GetDecoder()
             Dim dataArray As String
             ' A non-HTTP address gives a request that is not an HttpWebRequest, so the conversion
             ' throws and DownloadError is raised.
@@ -306,8 +310,8 @@ Public Class HTTP
 
             ' GetResponse throws for error status codes and timeouts, so the status fields below
             ' are filled only on success.
-            Dim webResp As Net.HttpWebResponse = webReq.GetResponse()
-            Dim req As Stream = webResp.GetResponseStream()
+            webResp = webReq.GetResponse()
+            req = webResp.GetResponseStream()
             With webResp
                 DownLoadInformation.m_ContentEncoding = .ContentEncoding
                 DownLoadInformation.m_LastModified = .LastModified
@@ -336,22 +340,21 @@ Public Class HTTP
                 System.Threading.Thread.Sleep(100)
                 DownLoadInformation.m_BytesRead = req.Read(mOut, 0, DownLoadInformation.m_Buffersize - 1)
                 DownLoadInformation.m_FilePosition += DownLoadInformation.m_BytesRead
-                ' ASCII turns every byte above 127 into '?', so string mode keeps only 7-bit text
-                ' intact. File mode writes the raw bytes.
-                dataArray = Text.Encoding.ASCII.GetString(mOut)
-                ' The buffer still holds bytes from earlier reads past this point, so the string
-                ' is trimmed to the count just read.
-                dataArray = Mid(dataArray, 1, BytesRead)
+                ' String mode reads the text as UTF-8; the decoder keeps a character that two
+                ' reads split until its last byte comes. File mode writes the raw bytes.
+                ' The buffer still holds bytes from earlier reads past this point, so only the
+                ' count just read is decoded.
+                dataArray = New String(chars, 0, textDecoder.GetChars(mOut, 0, BytesRead, chars, 0, BytesRead = 0))
                 If (Not DownLoadInformation.m_ToFile) Then
                     'Adding to data String
                     DownLoadInformation.m_FileData += dataArray
                 Else
                     'Writing Bytestream to File
-                    Dim writeStream As New FileStream(DownLoadInformation.m_LocalFile, FileMode.Append, FileAccess.Write)
-                    ' The file is opened in append mode for each chunk, so anything already at
-                    ' LocalFile stays in front of the new data.
-                    writeStream.Write(mOut, 0, DownLoadInformation.m_BytesRead)
-                    writeStream.Close()
+                    Using writeStream As New FileStream(DownLoadInformation.m_LocalFile, FileMode.Append, FileAccess.Write)
+                        ' The file is opened in append mode for each chunk, so anything already at
+                        ' LocalFile stays in front of the new data.
+                        writeStream.Write(mOut, 0, DownLoadInformation.m_BytesRead)
+                    End Using
                 End If
                 ' A handler can compute a percentage from position and length, for example 512 of
                 ' 2048 is 25%. A length of -1 means the size is unknown.
@@ -367,6 +370,10 @@ Public Class HTTP
             ' Exceptions thrown by the event handlers above also end up here and are reported as
             ' DownloadError.
             RaiseEvent DownloadError(ex.ToString)
+        Finally
+            ' Frees the connection when a read, a write or a handler failed before the close above.
+            If req IsNot Nothing Then req.Close()
+            If webResp IsNot Nothing Then webResp.Close()
         End Try
     End Sub
 

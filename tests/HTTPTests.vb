@@ -1,6 +1,7 @@
 Public Class HTTPTests
 
-    Private ReadOnly Text As String = New String("x"c, 2500) & "end"
+    ' Served as UTF-8, with a character split by the first 1023-byte read.
+    Private ReadOnly Text As String = New String("x"c, 1021) & "ação" & New String("x"c, 1500) & "end"
 
     ' Runs a download of name from the served folder to its end and returns its events in order.
     Private Function Download(ByVal http As Nornedor.IO.HTTP, ByVal name As String, ByVal toFile As Boolean) As List(Of String)
@@ -25,7 +26,7 @@ Public Class HTTPTests
         Assert.True(events.Where(Function(e) e = "Progress").Count() >= 3)
         Assert.Equal(Text, http.FileData)
         Assert.Equal("200", http.StatusCode)
-        Assert.Equal(Text.Length, http.FileLength)
+        Assert.Equal(Text.Length + 2, http.FileLength)
     End Sub
 
     <Fact>
@@ -40,6 +41,13 @@ Public Class HTTPTests
     Sub MissingFileAndNonHttpAddressRaiseDownloadError()
         Assert.Equal({"Error"}, Download(New Nornedor.IO.HTTP, "missing.txt", False))
         Assert.Equal({"Error"}, Download(New Nornedor.IO.HTTP, "file://" & Served.Folder & "page.txt", False))
+        ' A handler that throws ends the download in DownloadError, and its connection is freed.
+        For attempt As Integer = 1 To 3
+            Dim failing As New Nornedor.IO.HTTP With {.Timeout = 2000}
+            AddHandler failing.DownloadStarted, Sub() Throw New InvalidOperationException()
+            Assert.Equal({"Error"}, Download(failing, "page.txt", False))
+        Next
+        Assert.Equal("Complete", Download(New Nornedor.IO.HTTP With {.Timeout = 2000}, "page.txt", False).Last())
     End Sub
 
     <Fact>
