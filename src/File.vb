@@ -28,6 +28,9 @@ Public Class File
 
         strDest = Split(Dest, ".")
         strSource = Split(Source, ".")
+        ' The shorter version is padded with zero parts, so that 1.1 is compared as 1.1.0.0.
+        If UBound(strSource) < UBound(strDest) Then ReDim Preserve strSource(UBound(strDest))
+        If UBound(strDest) < UBound(strSource) Then ReDim Preserve strDest(UBound(strSource))
         If UBound(strDest) > UBound(strSource) Then
             IsNewerVer = False
             Exit Function
@@ -36,10 +39,11 @@ Public Class File
             Exit Function
         Else
             For y = LBound(strDest) To UBound(strDest)
-                If CInt(strSource(y)) > CInt(strDest(y)) Then
+                ' Val reads a missing or non-numeric part as 0, where CInt would throw.
+                If Val(strSource(y)) > Val(strDest(y)) Then
                     IsNewerVer = True
                     Exit Function
-                ElseIf CInt(strSource(y)) < CInt(strDest(y)) Then
+                ElseIf Val(strSource(y)) < Val(strDest(y)) Then
                     IsNewerVer = False
                     Exit Function
                 End If
@@ -73,29 +77,39 @@ Public Class File
         Dim flsOut As System.IO.FileStream
 
         zipIn = New ICSharpCode.SharpZipLib.Zip.ZipInputStream(System.IO.File.OpenRead(strFileName))
-        zipEn = zipIn.GetNextEntry
-
-        While Not zipEn Is Nothing
-            strFolder = Path.GetDirectoryName(zipEn.Name)
-            strFile = Path.GetFileName(zipEn.Name)
-            If strFolder <> "" Then
-                Directory.CreateDirectory(strDestDir & strFolder)
-            End If
-            If strFile <> "" Then
-                flsOut = System.IO.File.Create(strDestDir & zipEn.Name)
-                Do
-                    intSize = zipIn.Read(bytData, 0, bytData.Length)
-                    If intSize > 0 Then
-                        flsOut.Write(bytData, 0, intSize)
-                    Else
-                        Exit Do
-                    End If
-                Loop
-                flsOut.Close()
-            End If
+        Try
             zipEn = zipIn.GetNextEntry
-        End While
-        zipIn.Close()
+
+            While Not zipEn Is Nothing
+                ' An entry whose name climbs out of strDestDir, such as ../file, is refused.
+                If Not Path.GetFullPath(strDestDir & zipEn.Name).StartsWith(Path.GetFullPath(strDestDir)) Then
+                    Throw New IOException("A entrada '" & zipEn.Name & "' sai da pasta '" & strDestDir & "'.")
+                End If
+                strFolder = Path.GetDirectoryName(zipEn.Name)
+                strFile = Path.GetFileName(zipEn.Name)
+                If strFolder <> "" Then
+                    Directory.CreateDirectory(strDestDir & strFolder)
+                End If
+                If strFile <> "" Then
+                    flsOut = System.IO.File.Create(strDestDir & zipEn.Name)
+                    Try
+                        Do
+                            intSize = zipIn.Read(bytData, 0, bytData.Length)
+                            If intSize > 0 Then
+                                flsOut.Write(bytData, 0, intSize)
+                            Else
+                                Exit Do
+                            End If
+                        Loop
+                    Finally
+                        flsOut.Close()
+                    End Try
+                End If
+                zipEn = zipIn.GetNextEntry
+            End While
+        Finally
+            zipIn.Close()
+        End Try
 
     End Sub
 
@@ -165,8 +179,11 @@ Public Class File
     Public Sub Download(ByVal URL As String, ByVal Ficheiro As String)
 
         Dim wc As New WebClient
-        wc.DownloadFile(URL, Ficheiro)
-        wc.Dispose()
+        Try
+            wc.DownloadFile(URL, Ficheiro)
+        Finally
+            wc.Dispose()
+        End Try
         wc = Nothing
 
     End Sub

@@ -39,7 +39,7 @@ Public Class FileTests
     <InlineData("1.0.0.0", False)>
     <InlineData("0.9.9.9", False)>
     <InlineData("1.0.0.0.1", True)>
-    <InlineData("1.1.0", False)>
+    <InlineData("1.1.0", True)>
     Sub IsUpdateAvailableComparesTheBuildWithTheCaller(ByVal build As String, ByVal expected As Boolean)
         Catalog("<build>" & build & "</build>")
         Assert.Equal(expected, New Nornedor.IO.File().IsUpdateAvailable("App"))
@@ -80,10 +80,16 @@ Public Class FileTests
         IO.File.WriteAllText(source & "/top.txt", "top")
         IO.File.WriteAllText(source & "/sub/inner.txt", "inner")
         IO.Compression.ZipFile.CreateFromDirectory(source, source & ".zip")
-        Dim target As String = IO.Directory.CreateDirectory(source & ".out").FullName & "/"
+        Dim target As String = IO.Directory.CreateDirectory(source & "/out").FullName & "/"
         Call New Nornedor.IO.File().UnZipFile(source & ".zip", target)
         Assert.Equal("top", IO.File.ReadAllText(target & "top.txt"))
         Assert.Equal("inner", IO.File.ReadAllText(target & "sub/inner.txt"))
+        ' An entry whose name climbs out of the folder is refused, and nothing is written there.
+        Using zip As IO.Compression.ZipArchive = IO.Compression.ZipFile.Open(source & ".zip", IO.Compression.ZipArchiveMode.Update)
+            zip.CreateEntry("../outside.txt")
+        End Using
+        Assert.Throws(Of IO.IOException)(Sub() Call New Nornedor.IO.File().UnZipFile(source & ".zip", target))
+        Assert.False(IO.File.Exists(source & "/outside.txt"))
     End Sub
 
 End Class
