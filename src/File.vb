@@ -147,13 +147,13 @@ Public Class File
 
         DownloadAvailableUpdates()
 
-        Dim currentDate As String
+        Dim currentVersion As String
         Dim updURL As String
 
-        currentDate = _Library.GetFileVersion(Assembly.GetEntryAssembly.Location)
+        currentVersion = _Library.GetFileVersion(Assembly.GetEntryAssembly.Location)
         updURL = _Library.GetXMLValue("apps\" & AppNode, "url", "", XMLFile, False)
 
-        If IsNewerVer(_Library.GetXMLValue("apps\" & AppNode, "build", "", XMLFile, False), currentDate) Then
+        If IsNewerVer(_Library.GetXMLValue("apps\" & AppNode, "build", "", XMLFile, False), currentVersion) Then
             If updURL = "" Then
                 If MsgBox(strFound, MsgBoxStyle.YesNo + MsgBoxStyle.Question, _Library.GetXMLValue("apps\" & AppNode, "build", "", XMLFile, False)) = MsgBoxResult.Yes Then
                     Process.Start(_Library.GetXMLValue("apps\" & AppNode, "start", "", XMLFile, False))
@@ -171,7 +171,7 @@ Public Class File
                 End If
             End If
         Else
-            MsgBox(strNotFound, MsgBoxStyle.Information, currentDate)
+            MsgBox(strNotFound, MsgBoxStyle.Information, currentVersion)
         End If
 
     End Sub
