@@ -30,8 +30,7 @@ Partial Public Class frmRepair
             ' A failed delete is ignored, so the repair still runs.
             Try
                 Kill(Library.GetUserSettingsPath & "*.*")
-            Catch ex As Exception
-                Dim y As Exception = ex
+            Catch
             End Try
             ' /fa reinstalls every file, while /fo only replaces missing or older ones.
             Shell("msiexec.exe /fa " & ProductCode, AppWinStyle.NormalFocus, True)
