@@ -290,15 +290,15 @@ Public Class HTTP
     ''' </summary>
     Public Sub inDownload()
         Dim webResp As Net.HttpWebResponse = Nothing
-        Dim req As Stream = Nothing
+        Dim respStream As Stream = Nothing
         Try
             If DownLoadInformation.m_Abort Then Exit Sub
             ' A VB array bound is the upper index, so this holds Buffersize + 1 bytes, for example
             ' 1025 for the default.
-            Dim mOut(DownLoadInformation.m_Buffersize) As Byte
+            Dim buffer(DownLoadInformation.m_Buffersize) As Byte
             Dim chars(DownLoadInformation.m_Buffersize) As Char
             Dim textDecoder As Decoder = Text.Encoding.UTF8.GetDecoder()
-            Dim dataArray As String
+            Dim chunkText As String
             ' A non-HTTP address gives a request that is not an HttpWebRequest, so the conversion
             ' throws and DownloadError is raised.
             Dim webReq As Net.HttpWebRequest = Net.HttpWebRequest.Create(DownLoadInformation.m_RemoteFile)
@@ -311,7 +311,7 @@ Public Class HTTP
             ' GetResponse throws for error status codes and timeouts, so the status fields below
             ' are filled only on success.
             webResp = webReq.GetResponse()
-            req = webResp.GetResponseStream()
+            respStream = webResp.GetResponseStream()
             With webResp
                 DownLoadInformation.m_ContentEncoding = .ContentEncoding
                 DownLoadInformation.m_LastModified = .LastModified
@@ -338,32 +338,32 @@ Public Class HTTP
                 ' With the defaults this caps throughput near 1023 bytes per 100 ms, about 10 KB
                 ' per second.
                 System.Threading.Thread.Sleep(100)
-                DownLoadInformation.m_BytesRead = req.Read(mOut, 0, DownLoadInformation.m_Buffersize - 1)
+                DownLoadInformation.m_BytesRead = respStream.Read(buffer, 0, DownLoadInformation.m_Buffersize - 1)
                 DownLoadInformation.m_FilePosition += DownLoadInformation.m_BytesRead
                 ' String mode reads the text as UTF-8; the decoder keeps a character that two
                 ' reads split until its last byte comes. File mode writes the raw bytes.
                 ' The buffer still holds bytes from earlier reads past this point, so only the
                 ' count just read is decoded.
-                dataArray = New String(chars, 0, textDecoder.GetChars(mOut, 0, BytesRead, chars, 0, BytesRead = 0))
+                chunkText = New String(chars, 0, textDecoder.GetChars(buffer, 0, BytesRead, chars, 0, BytesRead = 0))
                 If (Not DownLoadInformation.m_ToFile) Then
                     'Adding to data String
-                    DownLoadInformation.m_FileData += dataArray
+                    DownLoadInformation.m_FileData += chunkText
                 Else
                     'Writing Bytestream to File
                     Using writeStream As New FileStream(DownLoadInformation.m_LocalFile, FileMode.Append, FileAccess.Write)
                         ' The file is opened in append mode for each chunk, so anything already at
                         ' LocalFile stays in front of the new data.
-                        writeStream.Write(mOut, 0, DownLoadInformation.m_BytesRead)
+                        writeStream.Write(buffer, 0, DownLoadInformation.m_BytesRead)
                     End Using
                 End If
                 ' A handler can compute a percentage from position and length, for example 512 of
                 ' 2048 is 25%. A length of -1 means the size is unknown.
                 RaiseEvent DownloadProgress(DownLoadInformation.m_BytesRead, DownLoadInformation.m_FilePosition, DownLoadInformation.m_FileLength)
             Loop Until DownLoadInformation.m_BytesRead = 0
-            req.Close()
+            respStream.Close()
             webResp.Close()
             webResp = Nothing
-            req = Nothing
+            respStream = Nothing
             RaiseEvent DownloadComplete()
 
         Catch ex As Exception
@@ -372,7 +372,7 @@ Public Class HTTP
             RaiseEvent DownloadError(ex.ToString)
         Finally
             ' Frees the connection when a read, a write or a handler failed before the close above.
-            If req IsNot Nothing Then req.Close()
+            If respStream IsNot Nothing Then respStream.Close()
             If webResp IsNot Nothing Then webResp.Close()
         End Try
     End Sub
