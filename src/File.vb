@@ -31,24 +31,16 @@ Public Class File
         ' The shorter version is padded with zero parts, so that 1.1 is compared as 1.1.0.0.
         If UBound(strSource) < UBound(strDest) Then ReDim Preserve strSource(UBound(strDest))
         If UBound(strDest) < UBound(strSource) Then ReDim Preserve strDest(UBound(strSource))
-        If UBound(strDest) > UBound(strSource) Then
-            IsNewerVer = False
-            Exit Function
-        ElseIf UBound(strDest) < UBound(strSource) Then
-            IsNewerVer = True
-            Exit Function
-        Else
-            For y = LBound(strDest) To UBound(strDest)
-                ' Val reads a missing or non-numeric part as 0, where CInt would throw.
-                If Val(strSource(y)) > Val(strDest(y)) Then
-                    IsNewerVer = True
-                    Exit Function
-                ElseIf Val(strSource(y)) < Val(strDest(y)) Then
-                    IsNewerVer = False
-                    Exit Function
-                End If
-            Next
-        End If
+        For y = LBound(strDest) To UBound(strDest)
+            ' Val reads a missing or non-numeric part as 0, where CInt would throw.
+            If Val(strSource(y)) > Val(strDest(y)) Then
+                IsNewerVer = True
+                Exit Function
+            ElseIf Val(strSource(y)) < Val(strDest(y)) Then
+                IsNewerVer = False
+                Exit Function
+            End If
+        Next
 
         IsNewerVer = False
 
